@@ -189,19 +189,19 @@ Public Class Main
          If pattern.Length = matches Then
             Exit For
          End If
-         ' A 0xFF pattern byte matches any data byte. On mismatch the match restarts after the
-         ' current byte.
+         ' A 0xFF pattern byte matches any data byte. On mismatch the match restarts one byte
+         ' after the failed start.
          If data(i) = pattern(matches) OrElse _
              (pattern(matches) = &HFF) Then
             matches += 1
          Else
+            i = patternStart
             matches = 0
             patternStart = i + 1
          End If
       Next
-      ' Only Exit For leaves i below the end bound, and completion is tested before reading each
-      ' byte.
-      If i >= (startIndex + count) Then
+      ' A match that ends on the last byte also completes the pattern.
+      If matches < pattern.Length Then
          Throw New GetInfoException(_PATTERN_NOT_FOUND, _
             "Pattern to patch was not found in ROM image!")
       End If

@@ -44,15 +44,17 @@ namespace GetBootImage {
 			// One byte larger than PageSize; only the first 16384 bytes are ever read or written.
 			byte[] Byt = new byte[16385];
 			FileStream Str = new FileStream(calcPath, FileMode.Open, FileAccess.Read);
-
-			//Find backup area.
-			Str.Seek(55, SeekOrigin.Begin);
-			Str.Read(Byt, 0, 2);
-			// The two bytes at offset 55 are a little-endian length; skipping that many bytes plus
-			// 4 more from the current position lands on the start of the 16 KB image.
-			Str.Seek(checked(BitConverter.ToInt16(Byt, 0) + 4), SeekOrigin.Current);
-			Str.Read(Byt, 0, PageSize);
-			Str.Close();
+			try {
+				//Find backup area.
+				Str.Seek(55, SeekOrigin.Begin);
+				Str.Read(Byt, 0, 2);
+				// The two bytes at offset 55 are a little-endian length; skipping that many bytes plus
+				// 4 more from the current position lands on the start of the 16 KB image.
+				Str.Seek(checked(BitConverter.ToInt16(Byt, 0) + 4), SeekOrigin.Current);
+				Str.Read(Byt, 0, PageSize);
+			} finally {
+				Str.Close();
+			}
 
 			//Write to new file.
 			FileStream bStr = new FileStream(binPath, FileMode.Create);

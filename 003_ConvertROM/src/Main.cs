@@ -10,6 +10,7 @@ namespace ConvertROM
     {
         private const int _WRONG_NUM_ARGUMENTS = 1;
         private const int _UNKNOWN_EXCEPTION = 2;
+        private const int _IMAGE_TOO_SHORT = 3;
         private const int _NUM_ARGUMENTS = 2;
         private const int _PAGE_SIZE = 16384;
         private const int _LINES_PER_PAGE = 512;
@@ -31,7 +32,7 @@ namespace ConvertROM
             int check = 0, index, lines, page;
             string records, s;
             byte[] buffer, header;
-            FileStream romin, ugout;
+            FileStream romin = null, ugout = null;
             FileInfo ugoutInfo;
             string temp;
             int[] pageindex;
@@ -51,9 +52,9 @@ namespace ConvertROM
                 {
                     // Page n starts at n * 16384 bytes; page 24 starts at 393216.
                     romin.Seek(pageindex[index] * _PAGE_SIZE, SeekOrigin.Begin);
-                    // The byte count Read returns is not checked, so a short image leaves earlier
-                    // page bytes in the buffer.
-                    romin.Read(buffer, 0, _PAGE_SIZE);
+                    // A short image would otherwise leave earlier page bytes in the buffer.
+                    if (romin.Read(buffer, 0, _PAGE_SIZE) != _PAGE_SIZE)
+                        throw new ConvertException(_IMAGE_TOO_SHORT, "ROM image is too short!");
                     // Cloning is required because the same buffer is reused for every page;
                     // without it all entries would share the last page read.
                     pages.Add(pageindex[index], buffer.Clone());
@@ -163,9 +164,10 @@ namespace ConvertROM
                 ugout.Write(BitConverter.GetBytes(ugoutInfo.Length), 0, 4);
 
                 // Get checksum - update header to match
-                for (int i = 0; i <= Convert.ToInt32(ugoutInfo.Length) - 78; i++)
+                check = 0;
+                for (int i = 0; i < Convert.ToInt32(ugoutInfo.Length) - 78; i++)
                 {
-                    // check still holds the last record's sum, so it is included in this total.
+                    // Sums every byte after the 78-byte header.
                     check += ugout.ReadByte();
                 }
 
@@ -194,6 +196,12 @@ namespace ConvertROM
             {
                 // unknown exception caught
                 _DisplayUsage(_UNKNOWN_EXCEPTION, ex.Message);
+            }
+            finally
+            {
+                // Closes both files, also when a step above failed.
+                if (romin != null) romin.Close();
+                if (ugout != null) ugout.Close();
             }
         }
 

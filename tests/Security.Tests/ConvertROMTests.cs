@@ -67,6 +67,11 @@ namespace Security.Tests
             Assert.Equal(new byte[] { 0x74, 0x23 }, new[] { file[48], file[49] });
             // The size field holds the file's length before the 2-byte checksum is appended.
             Assert.Equal(file.Length - 2, BitConverter.ToInt32(file, 74));
+            // The checksum is the low 16 bits of the sum of every byte after the 78-byte header.
+            int sum = 0;
+            for (int i = 78; i < file.Length - 2; i++)
+                sum += file[i];
+            Assert.Equal((ushort)sum, BitConverter.ToUInt16(file, file.Length - 2));
 
             string[] lines = Encoding.ASCII.GetString(file, 78, file.Length - 80).Split(
                 new[] { Environment.NewLine }, StringSplitOptions.None);
