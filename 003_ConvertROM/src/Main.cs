@@ -35,7 +35,7 @@ namespace ConvertROM
             FileInfo ugoutInfo;
             string temp;
             int[] pageindex;
-            var pages = new Dictionary<int, object>();
+            var pages = new Dictionary<int, byte[]>();
 
             try
             {
@@ -56,7 +56,7 @@ namespace ConvertROM
                         throw new ConvertException(_IMAGE_TOO_SHORT, "ROM image is too short!");
                     // Cloning is required because the same buffer is reused for every page;
                     // without it all entries would share the last page read.
-                    pages.Add(pageindex[index], buffer.Clone());
+                    pages.Add(pageindex[index], (byte[])buffer.Clone());
                 }
 
                 // open output file for writing
@@ -97,7 +97,7 @@ namespace ConvertROM
 
                 // page record prefix
                 temp = ":0200000200";
-                foreach (KeyValuePair<int, object> pg in pages)
+                foreach (KeyValuePair<int, byte[]> pg in pages)
                 {
                     // Page select record with page number and checksum; page 24 gives "18" and 252
                     // - 24 = 228, "E4".
@@ -129,7 +129,7 @@ namespace ConvertROM
                         {
                             // Masking with 0x3FFF strips the 4000 bit again so the index falls
                             // inside the 16 KB page.
-                            byte pagebyte = ((byte[])pg.Value)[(index & (_PAGE_SIZE - 1)) + page];
+                            byte pagebyte = pg.Value[(index & (_PAGE_SIZE - 1)) + page];
                             s += pagebyte.ToString("X2");
                             check += pagebyte;
                         }
@@ -174,7 +174,7 @@ namespace ConvertROM
                 ugout.Write(BitConverter.GetBytes(Convert.ToUInt16(check & 0xffff)), 0, 2);
 
                 // Get bytes from first page - update header to match
-                byte[] bytes = (byte[])pages[0];
+                byte[] bytes = pages[0];
                 ugout.Seek(8, SeekOrigin.Begin);
                 // The version bytes at 0x64 and 0x66-0x67 of page 0 are read as characters and
                 // parsed as decimal, so they must be digits or Convert.ToByte throws.
