@@ -28,7 +28,7 @@ namespace ConvertROM
                 return;
             }
 
-            int check = 0, index, lines, page;
+            int check = 0, index, lines, offset;
             string records, s;
             byte[] buffer, header;
             FileStream romin = null, ugout = null;
@@ -125,11 +125,11 @@ namespace ConvertROM
                         check += ((index & 0xff00) >> 8) & 0xff;
 
                         // store each byte as a hex string
-                        for (page = 0; page <= _BYTES_PER_LINE - 1; page++)
+                        for (offset = 0; offset <= _BYTES_PER_LINE - 1; offset++)
                         {
                             // Masking with 0x3FFF strips the 4000 bit again so the index falls
                             // inside the 16 KB page.
-                            byte pagebyte = pg.Value[(index & (_PAGE_SIZE - 1)) + page];
+                            byte pagebyte = pg.Value[(index & (_PAGE_SIZE - 1)) + offset];
                             s += pagebyte.ToString("X2");
                             check += pagebyte;
                         }
