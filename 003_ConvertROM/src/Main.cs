@@ -150,7 +150,7 @@ namespace ConvertROM
                 ":20000000020D40CF7436A89AE6DFF5F8D55F0CD2495E5DA2FFA73BFF21245857C90D73AFA0" + Environment.NewLine +
                 ":20002000BC0B570877026BC4DBE4470F1BC3E96EE297A60C3A281135663791C5615B28DB23" + Environment.NewLine +
                 ":20004000BA6951FFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFFF49" + Environment.NewLine +
-                ":00000001FF   -- CONVERT " + "2.6" + " --";
+                ":00000001FF   -- CONVERT 2.6 --";
                 ugout.Write(Encoding.ASCII.GetBytes(footer), 0, footer.Length);
                 ugout.Close();
 
