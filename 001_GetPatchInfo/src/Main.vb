@@ -21,9 +21,9 @@ Public Class Main
    Private Const _PAGE_SIZE As Integer = &H4000
    '''<summary>The size of the 83+ ROM image.</summary>
    Private Const _IMAGE_SIZE As Integer = &H80000
-   '''<summary>The index of Page 0 in the 83+ ROM image.</summary>
+   '''<summary>The size of the free block needed on Page 0 of the 83+ ROM image.</summary>
    Private Const _PAGE_0_BLOCK As Integer = 8
-   '''<summary>The index of the Virtual Jump Table in the 83+ ROM image.</summary>
+   '''<summary>The size of the Virtual Jump Table in the 83+ ROM image.</summary>
    Private Const _JUMP_TABLE_BLOCK As Integer = &HD5
 
    Public Shared Sub Main(ByVal args As String())
